@@ -1,0 +1,10 @@
+Module Module1
+    ''' <summary>
+    ''' Makes one getServerDateTimeRaw call; the returned value is never read.
+    ''' </summary>
+    Public Sub main()
+        Dim sever As New cServer
+        Dim r As String
+        r = sever.getServerDateTimeRaw("www.gsis.gr")
+    End Sub
+End Module
