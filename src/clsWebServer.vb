@@ -103,7 +103,7 @@ errHandler:
         Public Sub webRegisterDevice(ByVal sJson As String, ByRef sResult As String, ByRef exResult As String)
             On Error GoTo errHandler
             Dim cloudResult As New clsCloudResult()
-            cloudResult = siteRequestRaw("https://devices-dev.example/api/Devices/", sJson)
+            cloudResult = siteRequestRaw(My.Settings.DevicesUrl, sJson)
             sResult = CStr(cloudResult.iResult)
             exResult = cloudResult.exResult
             Exit Sub

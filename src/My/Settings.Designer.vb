@@ -42,6 +42,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://devices-dev.example/api/Devices/")>  _
+        Public ReadOnly Property DevicesUrl() As String
+            Get
+                Return CType(Me("DevicesUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
