@@ -61,7 +61,7 @@ Public Class DeviceStub
         End If
 
         If sContent.Contains(vbLf) OrElse sContent.Contains(vbCr) Then
-            If Trim(sContent.Replace(vbCr, "").Replace(vbLf, "").Replace(vbTab, "")) = "" Then Return "2|Empty document"
+            If String.IsNullOrWhiteSpace(sContent) Then Return "2|Empty document"
             documentsSinceZ += 1
             documentsSigned += 1
             Dim sHash As String = BitConverter.ToString(SHA1.Create().ComputeHash(byContent)).Replace("-", "")
@@ -82,6 +82,7 @@ Public Class DeviceStub
         Try
             device = TryCast(serializer.DeserializeObject(sJson), Dictionary(Of String, Object))
         Catch ex As ArgumentException
+            ' Not JSON: answered 400 below.
         End Try
         If device Is Nothing Then
             iStatus = 400
