@@ -5,6 +5,6 @@ Module Module1
     Public Sub main()
         Dim sever As New cServer
         Dim r As String
-        r = sever.getServerDateTimeRaw("www.gsis.gr")
+        r = sever.getServerDateTimeRaw("https://www.gsis.gr")
     End Sub
 End Module

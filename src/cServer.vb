@@ -103,8 +103,8 @@ Public Class cServer
             Resp.Close()
 
             ' After a redirect the final address is requested again, so callers get that address's
-            ' response.
-            If (LCase(Resp.ResponseUri.AbsoluteUri) <> LCase(url)) Then
+            ' response; one that differs only by the trailing slash is already final.
+            If (LCase(Resp.ResponseUri.AbsoluteUri).TrimEnd("/"c) <> LCase(url).TrimEnd("/"c)) Then
                 Return siteRequest(Resp.ResponseUri.AbsoluteUri, "GET")
             End If
 
@@ -126,8 +126,9 @@ L1:
         On Error GoTo L0
         Dim mmCalc As Byte = 0
 
-        ' Any year gives a parseable date; only the month is kept.
-        mmCalc = CByte(DateAndTime.Month(CDate(sMonth & " 1, 2220")))
+        ' Any year gives a parseable date; only the month is kept, by English names and the
+        ' Gregorian calendar as in the header, whatever the till's culture.
+        mmCalc = CByte(Date.Parse(sMonth & " 1, 2220", Globalization.CultureInfo.InvariantCulture).Month)
         Return Format(mmCalc, sOUtFormat)
 L0:
         Return (sOUtFormat)
@@ -195,6 +196,8 @@ L0:
         Return CDate(dtCalcObj)
 
 L0:
+        ' A malformed date reaches minutesDiff as an error, which gives "-1" there.
+        Err.Raise(Err.Number)
 
     End Function
 

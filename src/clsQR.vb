@@ -21,6 +21,8 @@ Public Class clsQR
         ' Each QR module is drawn 20 pixels wide.
         Dim theBm As Bitmap = qRCode.GetGraphic(20)
         theBm.Save(fQRBitmap, System.Drawing.Imaging.ImageFormat.Jpeg)
+        theBm.Dispose()
+        qRCode.Dispose()
         Return True
 
 L0:

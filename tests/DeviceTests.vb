@@ -90,11 +90,35 @@ Public Class DeviceTests
     <Fact>
     Public Sub ServerDateTimeComesFromTheDateHeader()
         Dim server As New clsTmSvr.cServer()
+        Dim tillCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        ' The month name in the header is English whatever the till's language and calendar.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ar-SA")
         Dim sRaw As String = server.getServerDateTimeRaw("http://" & sDestIP)
+        Threading.Thread.CurrentThread.CurrentCulture = tillCulture
         Dim serverTime As Date = Date.ParseExact(sRaw, "dd/MM/yyyy|HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         Assert.InRange((Date.UtcNow - serverTime).TotalSeconds, -5, 5)
         stub.Close()
         Assert.Equal("-1|-1", server.getServerDateTimeRaw("http://" & sDestIP))
+
+        ' A server that sends "/time/" on to "/time" is asked twice, not without end; it stops
+        ' answering after ten requests.
+        Dim sTimeIP As String = "127.0.0.1:" & FreePort()
+        Dim timeServer As New HttpListener()
+        timeServer.Prefixes.Add("http://" & sTimeIP & "/")
+        timeServer.Start()
+        Dim nRequests As Integer = 0
+        Threading.Tasks.Task.Run(Sub()
+                                     Do While nRequests < 10
+                                         Dim context As HttpListenerContext = timeServer.GetContext()
+                                         nRequests += 1
+                                         If context.Request.Url.AbsolutePath = "/time/" Then context.Response.Redirect("/time")
+                                         context.Response.Close()
+                                     Loop
+                                     timeServer.Close()
+                                 End Sub)
+        Assert.Matches("^\d\d/\d\d/\d{4}\|\d\d:\d\d:\d\d$", server.getServerDateTimeRaw("http://" & sTimeIP & "/time"))
+        Assert.Equal(2, nRequests)
+        timeServer.Close()
     End Sub
 
     <Fact>

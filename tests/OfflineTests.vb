@@ -10,6 +10,7 @@ Public Class OfflineTests
         Assert.Equal("25", server.minutesDiff("15/12/2026 10:30", "15/12/2026 10:05"))
         Assert.Equal("25", server.minutesDiff("15/12/2026|10:30:00", "15/12/2026 10:05"))
         Assert.Equal("-25", server.minutesDiff("15/12/2026 09:40", "15/12/2026 10:05"))
+        Assert.Equal("-1", server.minutesDiff("15/00/2026|10:30:00", "15/12/2026 10:05"))
     End Sub
 
     <Fact>
