@@ -243,11 +243,10 @@ errHandler:
         Try
 
             Dim byContent() As Byte
-            Dim ucs2 As System.Text.Encoding = System.Text.Encoding.GetEncoding(1253)
-            byContent = ucs2.GetBytes(strPlain)
+            Dim enc1253 As System.Text.Encoding = System.Text.Encoding.GetEncoding(1253)
+            byContent = enc1253.GetBytes(strPlain)
 
-            Dim s As String = System.Convert.ToBase64String(byContent)
-            Return s
+            Return System.Convert.ToBase64String(byContent)
         Catch
             Return "error cnv to Base64: " & Err.Description
         End Try
@@ -257,14 +256,11 @@ errHandler:
     ''' </summary>
     Public Function base64ToStr(ByVal strBase64 As String) As String
         Try
-            Dim ucs2 As System.Text.Encoding = System.Text.Encoding.GetEncoding(1253)
-            Dim unicode As System.Text.Encoding = System.Text.Encoding.Unicode
+            Dim enc1253 As System.Text.Encoding = System.Text.Encoding.GetEncoding(1253)
             Dim byContent() As Byte
             byContent = System.Convert.FromBase64String(strBase64)
 
-            byContent = System.Convert.FromBase64String(strBase64)
-            Dim r As String = ucs2.GetString(byContent)
-            Return r
+            Return enc1253.GetString(byContent)
         Catch
             Return "error cnv from Base64: " & Err.Description
         End Try
