@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Text
 Imports System.Net
@@ -102,8 +101,7 @@ errHandler:
         ''' </summary>
         Public Sub webRegisterDevice(ByVal sJson As String, ByRef sResult As String, ByRef exResult As String)
             On Error GoTo errHandler
-            Dim cloudResult As New clsCloudResult()
-            cloudResult = siteRequestRaw(My.Settings.DevicesUrl, sJson)
+            Dim cloudResult As clsCloudResult = siteRequestRaw(My.Settings.DevicesUrl, sJson)
             sResult = CStr(cloudResult.iResult)
             exResult = cloudResult.exResult
             Exit Sub
@@ -119,14 +117,12 @@ errHandler:
             Try
                 Return createUUID()
             Catch
-                Return CStr(-1)
+                Return "-1"
             End Try
         End Function
 
         Private Function createUUID() As String
-            Dim newGuid As Guid = Guid.NewGuid()
-            Dim s As String = newGuid.ToString()
-            Return s
+            Return Guid.NewGuid().ToString()
         End Function
 
         Public Sub webExec(ByVal sDestIP As String, ByVal sScript As String, ByVal sFields As String, ByRef sResult As String, ByRef exResult As String)
