@@ -84,8 +84,6 @@ Public Class cServer
             url = url & "/"
         End If
 
-        Static currentCookieAddress As String = Nothing
-
         Try
             Req = WebRequest.Create(url)
 
@@ -111,12 +109,8 @@ Public Class cServer
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             ' Resp stays Nothing here, which the caller turns into "-1|-1".
-            GoTo L1
         End Try
 
-        Return Resp
-
-L1:
         Return Resp
 
     End Function
@@ -178,7 +172,6 @@ L0:
         Dim sHour As String
         Dim sMin As String
         Dim dtCalc As Date
-        Dim dtCalcObj As Object
 
 
         ' Fixed positions need zero-padded fields; position 11 is never read, so "|" also works as
@@ -191,9 +184,8 @@ L0:
 
 
         dtCalc = New Date(sYear, sMonth, sDay, sHour, sMin, 0)
-        dtCalcObj = dtCalc
 
-        Return CDate(dtCalcObj)
+        Return dtCalc
 
 L0:
         ' A malformed date reaches minutesDiff as an error, which gives "-1" there.
