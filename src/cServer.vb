@@ -115,17 +115,17 @@ Public Class cServer
 
     End Function
 
-    Private Function nMonth(ByRef sMonth As String, ByVal sOUtFormat As String) As String
+    Private Function nMonth(ByRef sMonth As String, ByVal sOutFormat As String) As String
 
         On Error GoTo L0
         Dim mmCalc As Byte = 0
 
         ' Any year gives a parseable date; only the month is kept, by English names and the
         ' Gregorian calendar as in the header, whatever the till's culture.
-        mmCalc = CByte(Date.Parse(sMonth & " 1, 2220", Globalization.CultureInfo.InvariantCulture).Month)
-        Return Format(mmCalc, sOUtFormat)
+        mmCalc = Date.Parse(sMonth & " 1, 2220", Globalization.CultureInfo.InvariantCulture).Month
+        Return Format(mmCalc, sOutFormat)
 L0:
-        Return (sOUtFormat)
+        Return sOutFormat
     End Function
 
     ''' <summary>
