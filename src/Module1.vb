@@ -3,8 +3,8 @@ Module Module1
     ''' Makes one getServerDateTimeRaw call; the returned value is never read.
     ''' </summary>
     Public Sub main()
-        Dim sever As New cServer
+        Dim server As New cServer
         Dim r As String
-        r = sever.getServerDateTimeRaw("https://www.gsis.gr")
+        r = server.getServerDateTimeRaw("https://www.gsis.gr")
     End Sub
 End Module
