@@ -14,9 +14,7 @@ Public Class clsQR
         On Error GoTo L0
 
         Dim Generator As QRCodeGenerator = New QRCodeGenerator()
-        Dim theCode As String = sQRData
-        Dim cData As QRCodeData = New QRCodeData(0)
-        cData = Generator.CreateQrCode(theCode, QRCodeGenerator.ECCLevel.Q, False)
+        Dim cData As QRCodeData = Generator.CreateQrCode(sQRData, QRCodeGenerator.ECCLevel.Q, False)
         Dim qRCode As QRCode = New QRCode(cData)
         ' Each QR module is drawn 20 pixels wide.
         Dim theBm As Bitmap = qRCode.GetGraphic(20)
