@@ -20,9 +20,8 @@ Public Class clsWebResult
         On Error GoTo L0
 
         Dim theReply() As String
-        Dim stSeperator As String = REPLY_SEPERATOR
 
-        theReply = Split(webResult_, stSeperator)
+        theReply = Split(webResult_, REPLY_SEPERATOR)
         ' Only the text before the first separator is kept.
         ReDim Preserve theReply(0)
 
@@ -42,9 +41,8 @@ L0:
         On Error GoTo L0
 
         Dim theReply() As String
-        Dim stSeperator As String = REPLY_SEPERATOR
 
-        theReply = Split(webResult_, stSeperator)
+        theReply = Split(webResult_, REPLY_SEPERATOR)
         ' Index 1 exists even without a separator; later parts are dropped.
         ReDim Preserve theReply(1)
 
